@@ -179,7 +179,8 @@ errhandler:
         For y = 0 To 3
             If optUnit(y).Checked = True Then intUnits = y
         Next
-        strLanSel = cboLanguageSelect.GetItemText(cboLanguageSelect.SelectedItem)
+        ' CStr, as Mono's GetItemText raises where no language is selected.
+        strLanSel = CStr(cboLanguageSelect.SelectedItem)
         ' With Japanese selected, only unit 0 is allowed: another unit is reset to the first
         ' option and reported with error 55 before units are sent.
         If strLanSel = "Japanese" Then
