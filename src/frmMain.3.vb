@@ -149,7 +149,7 @@ Partial Friend Class frmMain
 			
 			'Handler for communication with PC
 			
-			Result = USBGetUnit(UnitVal)
+			USBGetUnit(UnitVal)
 			
 			DialogBox = "Requesting Datafile from instrument" & vbCrLf
 			rtbDataExport.Text = DialogBox
@@ -622,6 +622,140 @@ Partial Friend Class frmMain
 			End If
 		Loop 
 		
+	End Sub
+	''' <summary>
+	''' Copies E_RECORD.TXT from the instrument like cmdDataTransfer_Click and writes its levelling lines
+	''' to a new Excel worksheet as a field book: one row a reading, under Backsight, Intermediate or
+	''' Foresight by its mode code, with its distance and elevation. Other records are left out.
+	''' </summary>
+	Private Sub Command1_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Command1.Click
+		Dim ByteArray(12) As Byte
+		Dim FileData() As Byte
+		Dim ExportData() As String
+		Dim FileSize As Integer
+		Dim VarLoop As Integer
+		Dim Handle As Short
+		Dim RecordNumber As Integer
+		Dim Column As Short
+		Dim RowNumber As Integer
+		Dim ConvValue As Double
+		Dim UnitLabel As String
+		Dim DialogBox As String
+		Dim ExcApp, ExcBook As Object
+		Dim SheetName As String
+		
+		If USBConnect = 0 Then
+			Errorhandler(21, "")
+			Exit Sub
+		End If
+		
+		On Error Resume Next
+		
+		ChDir(My.Application.Info.DirectoryPath)
+		ChDrive(My.Application.Info.DirectoryPath)
+		
+		USBGetUnit(UnitVal)
+		DialogBox = "Requesting Datafile from instrument" & vbCrLf
+		rtbDataExport.Text = DialogBox
+		For VarLoop = 1 To 12
+			ByteArray(VarLoop - 1) = Asc(Mid("E_RECORD.TXT", VarLoop, 1))
+		Next VarLoop
+		FileSize = USBGetFileSize(ByteArray(0))
+		If FileSize <= 0 Or FileSize > 100000 Then
+			Errorhandler(53, "")
+			DialogBox = DialogBox & "No measurement Data / Filesize invalid" & vbCrLf
+			DialogBox = DialogBox & "Data export cancelled" & vbCrLf
+			rtbDataExport.Text = DialogBox
+			Exit Sub
+		End If
+		
+		ReDim FileData(FileSize)
+		DialogBox = DialogBox & "Transferring Data to PC" & vbCrLf
+		rtbDataExport.Text = DialogBox
+		If My.Computer.FileSystem.FileExists("E_RECORD.TXT") Then
+			My.Computer.FileSystem.DeleteFile("E_RECORD.TXT")
+		End If
+		System.Windows.Forms.Application.DoEvents()
+		USBGetFile(ByteArray(0), FileData(0), FileSize)
+		Handle = FreeFile()
+		FileOpen(Handle, "E_RECORD.TXT", OpenMode.Binary, OpenAccess.Write)
+		RecordNumber = 1
+		FilePut(Handle, FileData, RecordNumber)
+		FileClose(Handle)
+		
+		Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
+		FileOpen(Handle, "E_RECORD.TXT", OpenMode.Binary, OpenAccess.Read)
+		' The titles of the point fields (1 and 2) and of the distance (4) come from the header line.
+		ExportData = Split(LineInput(Handle), vbTab)
+		
+		ExcApp = New Excel.Application
+		ExcBook = ExcApp.Workbooks.Add
+		SheetName = Trim("Field-Book " & VB.Day(Today) & "-" & VB.Month(Today) & "-" & VB.Year(Today) & " " & VB.Hour(Now) & "h" & VB.DateAndTime.Minute(Now))
+		ExcApp.Caption = "Sprinter: Excel " & SheetName
+		ExcApp.ActiveWorkbook.Worksheets.Add.Name = SheetName
+		ExcApp.Worksheets(SheetName).Activate()
+		ExcApp.Worksheets(SheetName).Cells(1, 1) = "Sprinter"
+		ExcApp.Worksheets(SheetName).Cells(1, 2) = "Field"
+		ExcApp.Worksheets(SheetName).Cells(1, 3) = "Book"
+		
+		Select Case UnitVal
+			Case 1
+				UnitLabel = " [int. ft]"
+			Case 2
+				UnitLabel = " [us. ft]"
+			Case 3
+				UnitLabel = " [us. ft 1/16]"
+			Case Else
+				UnitLabel = " [m]"
+		End Select
+		ExcApp.Worksheets(SheetName).Cells(3, 1) = ExportData(0)
+		ExcApp.Worksheets(SheetName).Cells(3, 2) = ExportData(1)
+		ExcApp.Worksheets(SheetName).Cells(3, 3) = "Backsight"
+		ExcApp.Worksheets(SheetName).Cells(3, 4) = "Intermediate"
+		ExcApp.Worksheets(SheetName).Cells(3, 5) = "Foresight"
+		ExcApp.Worksheets(SheetName).Cells(3, 6) = ExportData(3)
+		ExcApp.Worksheets(SheetName).Cells(3, 7) = "Elevation"
+		For Column = 3 To 7
+			ExcApp.Worksheets(SheetName).Cells(4, Column) = UnitLabel
+		Next Column
+		
+		DialogBox = DialogBox & "Exporting Field-Book to Excel" & vbCrLf
+		rtbDataExport.Text = DialogBox
+		RowNumber = 5
+		Do While EOF(Handle) = False
+			ExportData = Split(LineInput(Handle), vbTab)
+			If UBound(ExportData) >= 8 Then
+				' The B, I and F codes of the BF, BFFB and BIF modes, as the Data Listing reads them.
+				Select Case Val(ExportData(6))
+					Case 41, 51, 54, 61
+						Column = 3
+					Case 63
+						Column = 4
+					Case 42, 52, 53, 62
+						Column = 5
+					Case Else
+						Column = 0
+				End Select
+				If Column > 0 Then
+					ExcApp.Worksheets(SheetName).Cells(RowNumber, 1) = ExportData(0)
+					ExcApp.Worksheets(SheetName).Cells(RowNumber, 2) = ExportData(1)
+					ConvValue = ExportData(2)
+					ExcApp.Worksheets(SheetName).Cells(RowNumber, Column) = UnitConversion(ConvValue, UnitVal)
+					ConvValue = ExportData(3)
+					ExcApp.Worksheets(SheetName).Cells(RowNumber, 6) = UnitConversion(ConvValue, UnitVal)
+					ConvValue = ExportData(8)
+					ExcApp.Worksheets(SheetName).Cells(RowNumber, 7) = UnitConversion(ConvValue, UnitVal)
+					RowNumber = RowNumber + 1
+				End If
+			End If
+		Loop
+		FileClose(Handle)
+		
+		ExcBook.Application.Visible = True
+		ExcBook.Windows(1).Visible = True
+		ExcBook = Nothing
+		ExcApp = Nothing
+		Me.Cursor = System.Windows.Forms.Cursors.Default
 	End Sub
 #End Region 
 End Class
