@@ -202,6 +202,14 @@ error_handler:
         End If
     End Sub
 
+    Private Sub _mnuManualRecovery_0_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles _mnuManualRecovery_0.Click
+        Call mnuManualRecovery_Click(0)
+    End Sub
+
+    Private Sub _mnuReleaseInstrument_0_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles _mnuReleaseInstrument_0.Click
+        Call mnuReleaseInstrument_Click(0)
+    End Sub
+
     Private Sub mnuReleaseInstrument_Click(ByRef Index As Short)
 
         Dim mblnRelease As Integer

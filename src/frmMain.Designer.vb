@@ -52,12 +52,16 @@ Partial Friend Class frmMain
         Me.lblProductType = New System.Windows.Forms.Label()
         Me.lblSerialNo = New System.Windows.Forms.Label()
         Me.Image2 = New System.Windows.Forms.PictureBox()
+        Me.MainMenu1 = New System.Windows.Forms.MenuStrip()
+        Me._mnuManualRecovery_0 = New System.Windows.Forms.ToolStripMenuItem()
+        Me._mnuReleaseInstrument_0 = New System.Windows.Forms.ToolStripMenuItem()
         Me.optDownload = New Microsoft.VisualBasic.Compatibility.VB6.RadioButtonArray(Me.components)
         Me.optUnit = New Microsoft.VisualBasic.Compatibility.VB6.RadioButtonArray(Me.components)
         Me.fraMultiLanguage.SuspendLayout()
         Me.fraCockpit.SuspendLayout()
         Me.fraDataExport.SuspendLayout()
         Me.fraInstrumentID.SuspendLayout()
+        Me.MainMenu1.SuspendLayout()
         CType(Me.Image2, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.optDownload, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.optUnit, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -675,6 +679,26 @@ Partial Friend Class frmMain
         Me.Image2.TabIndex = 33
         Me.Image2.TabStop = False
         '
+        'MainMenu1
+        '
+        Me.MainMenu1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me._mnuManualRecovery_0, Me._mnuReleaseInstrument_0})
+        Me.MainMenu1.Location = New System.Drawing.Point(0, 0)
+        Me.MainMenu1.Name = "MainMenu1"
+        Me.MainMenu1.Size = New System.Drawing.Size(829, 24)
+        Me.MainMenu1.TabIndex = 34
+        '
+        '_mnuManualRecovery_0
+        '
+        Me._mnuManualRecovery_0.Name = "_mnuManualRecovery_0"
+        Me._mnuManualRecovery_0.Size = New System.Drawing.Size(110, 20)
+        Me._mnuManualRecovery_0.Text = "Manual Recovery"
+        '
+        '_mnuReleaseInstrument_0
+        '
+        Me._mnuReleaseInstrument_0.Name = "_mnuReleaseInstrument_0"
+        Me._mnuReleaseInstrument_0.Size = New System.Drawing.Size(120, 20)
+        Me._mnuReleaseInstrument_0.Text = "Release Instrument"
+        '
         'frmMain
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 14.0!)
@@ -686,11 +710,13 @@ Partial Friend Class frmMain
         Me.Controls.Add(Me.cmdNextInstrument)
         Me.Controls.Add(Me.fraInstrumentID)
         Me.Controls.Add(Me.Image2)
+        Me.Controls.Add(Me.MainMenu1)
         Me.Cursor = System.Windows.Forms.Cursors.Default
         Me.Font = New System.Drawing.Font("Arial", 8.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Location = New System.Drawing.Point(10, 10)
+        Me.MainMenuStrip = Me.MainMenu1
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "frmMain"
@@ -703,10 +729,13 @@ Partial Friend Class frmMain
         Me.fraDataExport.ResumeLayout(False)
         Me.fraInstrumentID.ResumeLayout(False)
         Me.fraInstrumentID.PerformLayout()
+        Me.MainMenu1.ResumeLayout(False)
+        Me.MainMenu1.PerformLayout()
         CType(Me.Image2, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.optDownload, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.optUnit, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
+        Me.PerformLayout()
 
     End Sub
 End Class

@@ -84,6 +84,9 @@ Partial Friend Class frmMain
     Public WithEvents lblSerialNo As System.Windows.Forms.Label
     Public WithEvents fraInstrumentID As System.Windows.Forms.GroupBox
     Public WithEvents Image2 As System.Windows.Forms.PictureBox
+    Public WithEvents MainMenu1 As System.Windows.Forms.MenuStrip
+    Public WithEvents _mnuManualRecovery_0 As System.Windows.Forms.ToolStripMenuItem
+    Public WithEvents _mnuReleaseInstrument_0 As System.Windows.Forms.ToolStripMenuItem
     ''' <summary>
     ''' These arrays group radio buttons by index, so one handler can serve the whole group.
     ''' </summary>
