@@ -149,7 +149,7 @@ Partial Friend Class frmMain
 			
 			'Handler for communication with PC
 			
-			USBGetUnit(UnitVal)
+			Result = USBGetUnit(UnitVal)
 			
 			DialogBox = "Requesting Datafile from instrument" & vbCrLf
 			rtbDataExport.Text = DialogBox
