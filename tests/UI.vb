@@ -68,9 +68,9 @@ Friend Module UI
     ''' <summary>
     ''' USB Connect, answering its prompt with OK.
     ''' </summary>
-    Public Sub Connect(ByVal Form As frmMain, ParamArray ByVal Then_() As String)
+    Public Sub Connect(ByVal Form As frmMain, ParamArray ByVal Messages() As String)
         Dim Steps As Script = New Script().Answer("Connect USB Cable")
-        For Each Text As String In Then_
+        For Each Text As String In Messages
             Steps.Answer(Text)
         Next Text
         Steps.Run(AddressOf Form.cmdUSBConnect.PerformClick)
