@@ -38,7 +38,7 @@ Public Class CockpitTests
                          Assert.Equal("", Form.txtSerialNo.Text & Form.txtProductType.Text & Form.txtProductName.Text & Form.txtFirmwareVer.Text)
                          Assert.Equal(0, Form.FontView.Nodes.Count + Form.LayoutView.Nodes.Count)
                          Assert.True(Form._optUnit_0.Checked)
-                         Assert.Equal(-1, Form.cboLanguageSelect.SelectedIndex + Form.cboRounding.SelectedIndex + Form.cboStaffPosition.SelectedIndex + 2)
+                         Assert.Equal({-1, -1, -1}, {Form.cboLanguageSelect.SelectedIndex, Form.cboRounding.SelectedIndex, Form.cboStaffPosition.SelectedIndex})
                          Assert.Equal("1", Form.txtAverageNo.Text)
                          Assert.Equal(0, USBConnect)
                      End Sub)
