@@ -296,23 +296,21 @@ error_handler:
                                 gstrProdName = backupstrProdName
                                 gstrProdType = backupstrProdType
                                 gstrSerNo = backupstrSerNo
-                                ' Each source string must be at least as long as its loop count:
-                                ' 12 for the name, 8 for the type, 8 for the serial. Asc of an
-                                ' empty Mid result raises a run-time error, which jumps to
-                                ' error_handler.
+                                ' Each field is 12 bytes for the name, 8 for the type and 8 for
+                                ' the serial; a shorter string is padded with zero bytes.
                                 For Ix = 1 To 12 ' with Product Name
-                                    LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrProdName, Ix, 1)))
+                                    LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrProdName & StrDup(12, Chr(0)), Ix, 1)))
                                 Next Ix
                                 Checksum = USBSetProductName(LBuf_ram_array(0))
                                 ' The buffer is reused, so only bytes 0-7 are overwritten here and
                                 ' bytes 8-11 still hold the product name.
                                 For Ix = 1 To 8 ' with ProductType
-                                    LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrProdType, Ix, 1)))
+                                    LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrProdType & StrDup(8, Chr(0)), Ix, 1)))
                                 Next Ix
                                 Checksum = USBSetProductType(LBuf_ram_array(0))
 
                                 For Ix = 1 To 8 ' with Serial Number
-                                    LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrSerNo, Ix, 1)))
+                                    LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrSerNo & StrDup(8, Chr(0)), Ix, 1)))
                                 Next Ix
                                 Checksum = USBSetSerialNo(LBuf_ram_array(0))
 
@@ -379,7 +377,7 @@ error_handler:
                             Checksum = USBGetContrast(ContrastSelect)
 
                             'Set Contrast
-                            For Ix = 0 To cboContrast.Items.Count
+                            For Ix = 0 To cboContrast.Items.Count - 1
                                 ' Each contrast item's text must convert with CInt, and the first
                                 ' item equal to the instrument value is selected.
                                 If CInt(VB6.GetItemString(cboContrast, Ix)) = ContrastSelect Then

@@ -41,8 +41,9 @@ Partial Friend Class frmMain
             'Convert from mm to m, convert from m to feet
             Converted_Val = (Input_Val / 1000) * 3.2808333333333333
             ' Feet are truncated toward zero. Inches and sixteenths come from the absolute
-            ' remainder, so the sign lives only in the feet. Example: 1000 mm is 3.28083 ft,
-            ' giving 3 ft, 3.37 in, and 0.37 * 16 = 5.92 sixteenths.
+            ' remainder, so the sign lives only in the feet, written -0 for a negative value under
+            ' one foot. Example: 1000 mm is 3.28083 ft, giving 3 ft, 3.37 in, and 0.37 * 16 = 5.92
+            ' sixteenths.
             dInt_part = VB.Fix(Converted_Val)
             Converted_Val = (System.Math.Abs(Converted_Val - dInt_part) * 12)
             in_part = Fix(Converted_Val)
@@ -54,12 +55,12 @@ Partial Friend Class frmMain
             Converted_Val = Converted_Val / 100
             inch_part = System.Math.Round(Converted_Val)
             ' A rounded 16 carries into inches, and 12 inches carry into feet. The foot carry adds
-            ' 1 to a positive foot count and subtracts 1 otherwise.
+            ' 1 to the feet of a positive value and subtracts 1 from those of a negative one.
             If inch_part >= 16 Then
                 inch_part = inch_part - 16 : in_part = in_part + 1
                 If in_part >= 12 Then
                     in_part = in_part - 12
-                    If dInt_part > 0 Then
+                    If Input_Val > 0 Then
                         dInt_part = dInt_part + 1
                     Else
                         dInt_part = dInt_part - 1
@@ -68,6 +69,7 @@ Partial Friend Class frmMain
             End If
             ' Inches and sixteenths are zero-padded to two digits; feet are not.
             height_string = CStr(dInt_part) & "*"
+            If Input_Val < 0 And dInt_part = 0 Then height_string = "-" & height_string
             If in_part < 10 Then
                 height_string = height_string & "0" & CStr(in_part) & "*"
             Else
@@ -165,8 +167,8 @@ Partial Friend Class frmMain
 
         OutputFl = 0
         Do While OutputFl = 0
-            cmDialog1Open.Filter = ("ASCII data files (*.txt)")
-            cmDialog1Save.Filter = ("ASCII data files (*.txt)")
+            cmDialog1Open.Filter = ("ASCII data files (*.txt)|*.txt")
+            cmDialog1Save.Filter = ("ASCII data files (*.txt)|*.txt")
             Fl_Str = "*.txt"
             cmDialog1Open.FilterIndex = 2
             cmDialog1Save.FilterIndex = 2
@@ -176,7 +178,7 @@ Partial Friend Class frmMain
             cmDialog1Open.CheckFileExists = False
             cmDialog1Open.CheckPathExists = False
             cmDialog1Save.CheckPathExists = False
-            cmDialog1Open.ShowDialog()
+            If cmDialog1Open.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
             cmDialog1Save.FileName = cmDialog1Open.FileName
             If Len(cmDialog1Open.FileName) > 4 Then
                 File_selected = cmDialog1Open.FileName
@@ -210,13 +212,12 @@ Partial Friend Class frmMain
                     MyMsg = MyMsg + "No measurement Data / Filesize invalid" + vbCr + vbLf
                     MyMsg = MyMsg + "Data export cancelled" + vbCr + vbLf
                     rtbDataExport.Text = MyMsg
+                    Exit Sub
                 End If
-                Exit Sub
             End If
             iCount = iFileSize
-            ' Upper bound iCount gives iCount + 1 bytes, one more than the requested transfer
-            ' length.
-            ReDim temp_byte(iCount)
+            ' Upper bound iCount - 1 gives the iCount bytes of the requested transfer.
+            ReDim temp_byte(iCount - 1)
 
             MyMsg = MyMsg + "Transferring Data to PC" + vbCr + vbLf
             rtbDataExport.Text = MyMsg
@@ -238,6 +239,11 @@ Partial Friend Class frmMain
 
             If iCount > 0 Then
                 Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
+                ' An existing export file is deleted first, as the download is, so that none of its
+                ' bytes stay past the end of the new one.
+                If My.Computer.FileSystem.FileExists(File_selected) Then
+                    My.Computer.FileSystem.DeleteFile(File_selected)
+                End If
                 AsciiFl = FreeFile()
                 FileOpen(AsciiFl, File_selected, OpenMode.Binary, OpenAccess.Write)
                 temp_Long = 1
@@ -255,7 +261,7 @@ Partial Friend Class frmMain
                 rtbDataExport.Text = MyMsg
                 Do While count3 <= 10
                     temp_Integer = InStr(count2, headText, vbTab)
-                    If temp_Integer > count2 Then
+                    If temp_Integer >= count2 Then
                         header(count3) = Mid$(headText, count2, temp_Integer - count2)
                         count3 = count3 + 1
                         count2 = temp_Integer + 1
@@ -349,12 +355,12 @@ Partial Friend Class frmMain
                     If Len(Myline) > 10 Then
                         count2 = 1
                         count3 = 1
-                        ' Each tab-ended field is copied. When no tab follows, or the field is
-                        ' empty, the rest of the line goes into the current field and splitting
+                        ' Each tab-ended field is copied, an empty one as empty. When no tab
+                        ' follows, the rest of the line goes into the current field and splitting
                         ' stops, and later fields keep the previous record's values.
                         Do While count3 <= 10
                             temp_Integer = InStr(count2, Myline, vbTab)
-                            If temp_Integer > count2 Then
+                            If temp_Integer >= count2 Then
                                 header(count3) = Mid$(Myline, count2, temp_Integer - count2)
                                 count3 = count3 + 1
                                 count2 = temp_Integer + 1

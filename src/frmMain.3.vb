@@ -196,9 +196,9 @@ Partial Friend Class frmMain
 			End If
 			
 			FileSize = SizeHelp
-			' The upper bound is FileSize, so the array holds FileSize + 1 bytes and FilePut
-			' writes all of them.
-			ReDim FileData(FileSize)
+			' The upper bound is FileSize - 1, so the array holds the FileSize bytes of the
+			' transfer and FilePut writes all of them.
+			ReDim FileData(FileSize - 1)
 			
 			DialogBox = DialogBox & "Transferring Data to PC" & vbCrLf
 			rtbDataExport.Text = DialogBox
@@ -223,8 +223,7 @@ Partial Friend Class frmMain
 				FileOpen(Handle, ExportFileString, OpenMode.Binary, OpenAccess.Read)
 				' The first line is the header. Fields 1 to 10 are split on tabs, and anything
 				' past field 10 is dropped. For "a<TAB>b<TAB>c" the slots get a, b and c. Two tabs
-				' in a row make DataSize equal VarLoop, so the rest of the line goes into that
-				' slot and parsing stops.
+				' in a row leave an empty slot.
 				Response = LineInput(Handle)
 				VarLoop = 1
 				'After input of data, Extraction of elevation
@@ -233,7 +232,7 @@ Partial Friend Class frmMain
 				rtbDataExport.Text = DialogBox
 				Do While Loop1 <= 10
 					DataSize = InStr(VarLoop, Response, vbTab)
-					If DataSize > VarLoop Then
+					If DataSize >= VarLoop Then
 						'Limit string
 						ExportData(Loop1) = Mid(Response, VarLoop, DataSize - VarLoop)
 						Loop1 = Loop1 + 1
@@ -369,7 +368,7 @@ Partial Friend Class frmMain
 						Loop1 = 1
 						Do While Loop1 <= 10
 							DataSize = InStr(VarLoop, Response, vbTab)
-							If DataSize > VarLoop Then
+							If DataSize >= VarLoop Then
 								'Limit string
 								ExportData(Loop1) = Mid(Response, VarLoop, DataSize - VarLoop)
 								Loop1 = Loop1 + 1
@@ -669,7 +668,7 @@ Partial Friend Class frmMain
 			Exit Sub
 		End If
 		
-		ReDim FileData(FileSize)
+		ReDim FileData(FileSize - 1)
 		DialogBox = DialogBox & "Transferring Data to PC" & vbCrLf
 		rtbDataExport.Text = DialogBox
 		If My.Computer.FileSystem.FileExists("E_RECORD.TXT") Then

@@ -67,13 +67,13 @@ Partial Friend Class frmMain
         ' Without a serial number no results file is written.
         If gstrSerNo = "" Then Exit Sub
         On Error GoTo errhandler
-        strRes = Dir(My.Application.Info.DirectoryPath & "\results\*.TXT")
-        ' A result shorter than 4 characters means Dir found no .TXT file, so the folder is
+        strRes = Dir(My.Application.Info.DirectoryPath & "\results", FileAttribute.Directory)
+        ' A result shorter than 4 characters means Dir found no results folder, so the folder is
         ' created before writing.
         If Len(Trim(strRes)) < 4 Then
             MkDir(My.Application.Info.DirectoryPath & "\results")
         End If
-        strFileName = My.Application.Info.DirectoryPath & "\results\" & Trim(gstrSerNo) & "_" & VB6.Format(Now, "yyhhdd_hhmmss") & ".txt"
+        strFileName = My.Application.Info.DirectoryPath & "\results\" & Trim(gstrSerNo) & "_" & VB6.Format(Now, "yymmdd_hhmmss") & ".txt"
         I = FreeFile()
         FileOpen(I, strFileName, OpenMode.Output)
         ' TAB(30) puts every value at column 30.
@@ -85,6 +85,7 @@ Partial Friend Class frmMain
         FileClose(I)
         Exit Sub
 errhandler:
+        If I > 0 Then FileClose(I)
         MsgBox(Err.Description)
     End Sub
 

@@ -47,8 +47,11 @@ Friend Class frmManualRecovery
 				'Read File Settings.bhb and save it in Download.txt
 				prgBar_Download.Value = 10
 				Download_TempFile = "SETTINGS.BHB"
+				' Opening a missing file would create it empty, so a missing file is reported as a
+				' missing backup.
+				If Not My.Computer.FileSystem.FileExists(Download_TempFile) Then GoTo cmdRecover_Click_Error
 				DownloadFilehandle = FreeFile()
-				FileOpen(DownloadFilehandle, Download_TempFile, OpenMode.Binary, OpenAccess.ReadWrite)
+				FileOpen(DownloadFilehandle, Download_TempFile, OpenMode.Binary, OpenAccess.Read)
 				Index = 1
 				lngVal = LOF(DownloadFilehandle)
 				ReDim FileData(lngVal) 'Need to resize array to fit the File
@@ -84,13 +87,19 @@ Friend Class frmManualRecovery
 				FileGet(DownloadFilehandle, DownloadData, Index)
 				FileClose(DownloadFilehandle)
 				lReturn_Int = USBPutFile(DownloadData(0), lngVal)
+				' A file the instrument refuses stops the recovery before the next is sent.
+				If lReturn_Int <> 0 Then
+					Errorhandler(50, "")
+					Exit Sub
+				End If
 				prgBar_Download.Value = 50
 				'----
 				'User script
 				'----
 				Download_TempFile = "E_CONFIG.TXT"
+				If Not My.Computer.FileSystem.FileExists(Download_TempFile) Then GoTo cmdRecover_Click_Error
 				DownloadFilehandle = FreeFile()
-				FileOpen(DownloadFilehandle, Download_TempFile, OpenMode.Binary, OpenAccess.ReadWrite)
+				FileOpen(DownloadFilehandle, Download_TempFile, OpenMode.Binary, OpenAccess.Read)
 				Index = 1
 				lngVal = LOF(DownloadFilehandle)
 				ReDim FileData(lngVal) 'Need to resize array to fit the File
@@ -121,6 +130,10 @@ Friend Class frmManualRecovery
 				FileGet(DownloadFilehandle, DownloadData, Index)
 				FileClose(DownloadFilehandle)
 				lReturn_Int = USBPutFile(DownloadData(0), lngVal)
+				If lReturn_Int <> 0 Then
+					Errorhandler(50, "")
+					Exit Sub
+				End If
 				prgBar_Download.Value = 100
 				ChDir(My.Application.Info.DirectoryPath)
 				Errorhandler(30, szSerialNo)

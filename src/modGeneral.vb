@@ -309,14 +309,16 @@ Module ModGeneral
         ChDrive(My.Application.Info.DirectoryPath)
         INI_FileHandle = FreeFile()
 
-        ' Binary mode does not shorten an existing file, so bytes beyond the last position written
-        ' here stay in place.
+        ' Binary mode does not shorten an existing file, so the old file is deleted first; else
+        ' bytes beyond the last position written here would stay in place.
+        If My.Computer.FileSystem.FileExists(INI_FileName) Then
+            My.Computer.FileSystem.DeleteFile(INI_FileName)
+        End If
         FileOpen(INI_FileHandle, INI_FileName, OpenMode.Binary)
         intOffset = 1
         strTemp.Value = INI_FileVersion                                                 'Define actual syntax to be written equal to actual offset value to be used
-        FilePut(INI_FileHandle, CStr(INI_FileVersion), intOffset)
-        ' strTemp is 40 characters wide, so the offset always moves by 40, not by the length of
-        ' the version text just written.
+        FilePut(INI_FileHandle, strTemp.Value, intOffset)
+        ' strTemp is 40 characters wide, so the version fills its slot and the offset moves by 40.
         intOffset = intOffset + Len(strTemp.Value)
         FilePut(INI_FileHandle, vbCrLf, intOffset)
         intOffset = intOffset + Len(vbCrLf)

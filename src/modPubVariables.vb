@@ -90,10 +90,11 @@ Module modPubVariables
         If FileIniHandle = 0 Then
 
             ' *** Assign file number
-            FileIniHandle = FreeFile()
+            Dim NewHandle As Short = FreeFile()
 
-            ' *** Open file for binary read/write access
-            FileOpen(FileIniHandle, Filename, OpenMode.Binary, OpenAccess.ReadWrite)
+            ' *** Open file for binary read/write access; the number is kept only once it is open
+            FileOpen(NewHandle, Filename, OpenMode.Binary, OpenAccess.ReadWrite)
+            FileIniHandle = NewHandle
         End If
 
         ' Only the write and close are trapped, so an error from FileOpen reaches the caller.

@@ -36,6 +36,27 @@ Public Class ConnectTests
     End Sub
 
     <Fact>
+    Public Sub ContrastOffTheListStillLoadsTheVersions()
+        NewInstrument("Contrast=55")
+        WithMainForm(Sub(Form)
+                         Connect(Form)
+                         Assert.Equal("Font Page Standard", Form.FontView.Nodes(0).Text)
+                         Assert.Equal("Layout Standard", Form.LayoutView.Nodes(0).Text)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub InstrumentWithoutASerialGetsTheLastIdentityBack()
+        Dim Instrument As String = NewInstrument("ProductName=Sprinter50")
+        WithMainForm(Sub(Form)
+                         Connect(Form)
+                         IO.File.WriteAllText(IO.Path.Combine(Instrument, "INSTRUMENT.INI"), Saved(Instrument).Replace("12345678", "").Replace("Variant", "").Replace("Sprinter50", ""))
+                         Connect(Form)
+                         Assert.StartsWith("SerialNo=12345678" & vbLf & "ProductType=Variant" & vbLf & "ProductName=Sprinter50" & vbLf, Saved(Instrument))
+                     End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ConnectWithoutAnInstrumentFails()
         Environment.SetEnvironmentVariable("INSTRUMENT_DIR", IO.Path.Combine(IO.Path.GetTempPath(), "no-instrument"))
         WithMainForm(Sub(Form)

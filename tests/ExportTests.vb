@@ -47,10 +47,16 @@ Public Class ExportTests
 
     <Fact>
     Public Sub AsciiDataListingInFeetAndSixteenths()
-        NewInstrument("Unit=3", Records)
+        NewInstrument("Unit=3", Records.Concat({
+            "R3	15.12.2026	1500	20000	2	10:10	2	1	100000	0",
+            "T3	15.12.2026	1800	304.5	1	10:11	3	0	100300	0"}).ToArray())
         Dim Report As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".txt")
+        ' A longer file of the name the user picks is replaced, not overwritten in part.
+        File.WriteAllText(Report, New String("x"c, 5000))
         WithMainForm(Sub(Form)
                          Connect(Form)
+                         Call New Script().Dialog("Open", Sub(Dialog) ClickButton(Dialog, "Cancel")).Run(AddressOf Form.cmdAsciiExport.PerformClick)
+                         Assert.Equal("", Form.rtbDataExport.Text)
                          Call New Script().Dialog("Open", Sub(Dialog)
                                                               Dialog.Controls.OfType(Of ComboBox).First(Function(Box) Box.Text.StartsWith("ASCII_")).Text = Report
                                                               ClickButton(Dialog, "Open")
@@ -65,6 +71,8 @@ Public Class ExportTests
         Assert.Equal("M2	15.12.2026			Upright	10:06	BFFB-Mean	1	329*00*13				0*11*13	", Rows(12))
         Assert.Equal("C1	15.12.2026	5*06*15	36*01*01	Auto	10:08	CF-D.Elv	0	328*08*14	327*05*02	1*03*12			", Rows(16))
         Assert.Equal("C2	15.12.2026	4*07*02	39*04*07	Auto	10:09	CF	0	327*01*03	327*05*02		0*03*15		", Rows(18))
+        ' A distance just under one foot rounds up to 1 ft, and a height difference of -300 mm keeps its sign.
+        Assert.Equal("T3	15.12.2026	5*10*14	1*00*00	Inverted	10:11	Target	0	329*00*13				-0*11*13	", Rows.Last())
     End Sub
 
     <Fact>

@@ -18,6 +18,18 @@ Public Class MenuTests
         Steps.Dialog("frmManualRecovery", Sub(Dialog) ClickButton(Dialog, "Close")).Run(AddressOf Form._mnuManualRecovery_0.PerformClick)
     End Sub
 
+    ''' <summary>
+    ''' The backup of the sample instrument, made anew: E_CONFIG.TXT and, where given, SETTINGS.BHB.
+    ''' </summary>
+    Private Shared Function NewBackup(Optional ByVal Settings() As Byte = Nothing) As String
+        Dim Backup As String = Path.Combine(Backups, "12345678")
+        If Directory.Exists(Backup) Then Directory.Delete(Backup, True)
+        Directory.CreateDirectory(Backup)
+        If Settings IsNot Nothing Then File.WriteAllBytes(Path.Combine(Backup, "SETTINGS.BHB"), Settings)
+        File.WriteAllText(Path.Combine(Backup, "E_CONFIG.TXT"), "CONFIG=1" & vbCrLf)
+        Return Backup
+    End Function
+
     Private Shared Function TypeCode(ByVal Code As String) As Action(Of Form)
         Return Sub(Dialog)
                    DirectCast(Dialog, frmCodeKey).txtKeyCode.Text = Code
@@ -39,12 +51,9 @@ Public Class MenuTests
     <Fact>
     Public Sub RecoverSendsTheBackupToTheInstrument()
         Dim Instrument As String = NewInstrument()
-        Dim Backup As String = Path.Combine(Backups, "12345678")
         Dim Settings(299) As Byte
         Call New Random(1).NextBytes(Settings)
-        Directory.CreateDirectory(Backup)
-        File.WriteAllBytes(Path.Combine(Backup, "SETTINGS.BHB"), Settings)
-        File.WriteAllText(Path.Combine(Backup, "E_CONFIG.TXT"), "CONFIG=1" & vbCrLf)
+        Dim Backup As String = NewBackup(Settings)
         WithMainForm(Sub(Form)
                          Connect(Form)
                          Recover(Form, "12345678", "Warning !", "Configuration of instrument 12345678 has been reloaded!")
@@ -57,12 +66,34 @@ Public Class MenuTests
     <Fact>
     Public Sub RecoverNeedsANumberWithABackup()
         Dim Instrument As String = NewInstrument()
+        Dim Backup As String = NewBackup()
         WithMainForm(Sub(Form)
                          Connect(Form)
                          Recover(Form, "12AB", "Actual Value is not a number!")
                          Recover(Form, "99999999", "Warning !", "Backup of Instrument 99999999 was not found")
+                         Recover(Form, "12345678", "Warning !", "Backup of Instrument 12345678 was not found")
                      End Sub)
+        Directory.Delete(Backup, True)
         Assert.False(File.Exists(Path.Combine(Instrument, "SETTINGS.BHB")))
+        Assert.False(File.Exists(Path.Combine(Instrument, "E_CONFIG.TXT")))
+    End Sub
+
+    <Fact>
+    Public Sub RecoverStopsAtAFileTheInstrumentRefuses()
+        Dim Instrument As String = NewInstrument()
+        Dim Backup As String = NewBackup({1, 2, 3})
+        ' A folder where the instrument would store a file makes it refuse that file.
+        Directory.CreateDirectory(Path.Combine(Instrument, "SETTINGS.BHB"))
+        WithMainForm(Sub(Form)
+                         Connect(Form)
+                         Recover(Form, "12345678", "Warning !", "Communication with Instrument not successfull")
+                         Assert.False(File.Exists(Path.Combine(Instrument, "E_CONFIG.TXT")))
+                         Directory.Delete(Path.Combine(Instrument, "SETTINGS.BHB"))
+                         Directory.CreateDirectory(Path.Combine(Instrument, "E_CONFIG.TXT"))
+                         Recover(Form, "12345678", "Warning !", "Communication with Instrument not successfull")
+                     End Sub)
+        Directory.Delete(Backup, True)
+        Assert.Equal({CByte(1), CByte(2), CByte(3)}, File.ReadAllBytes(Path.Combine(Instrument, "SETTINGS.BHB")))
     End Sub
 
     <Fact>
