@@ -16,7 +16,7 @@ Partial Friend Class frmMain
         End If
         strNewLan = cboLanguageSelect.GetItemText(cboLanguageSelect.SelectedItem)
         For i = 0 To cboLanguageSelect.Items.Count
-            If LanguageSelection(i).strLangauge = strNewLan Then
+            If LanguageSelection(i).strLanguage = strNewLan Then
                 intNewLan = LanguageSelection(i).intIndex
                 ' Setting i past the item count ends the loop after this pass, so the first
                 ' matching language is used.

@@ -88,35 +88,35 @@ Partial Friend Class frmMain
             LanguageSelection(Ix).intIndex = Ix
         Next Ix
 
-        LanguageSelection(29).strLangauge = "Albanian"
-        LanguageSelection(27).strLangauge = "Bulgarian"
-        LanguageSelection(13).strLangauge = "Chinese Simplified"
-        LanguageSelection(14).strLangauge = "Chinese Traditional"
-        LanguageSelection(24).strLangauge = "Croatian"
-        LanguageSelection(19).strLangauge = "Czech"
-        LanguageSelection(7).strLangauge = "Danish"
-        LanguageSelection(5).strLangauge = "Dutch"
-        LanguageSelection(1).strLangauge = "English"
-        LanguageSelection(11).strLangauge = "Finnish"
-        LanguageSelection(3).strLangauge = "French"
-        LanguageSelection(2).strLangauge = "German"
-        LanguageSelection(22).strLangauge = "Greek"
-        LanguageSelection(20).strLangauge = "Hungarian"
-        LanguageSelection(6).strLangauge = "Italian"
-        LanguageSelection(12).strLangauge = "Japanese"
-        LanguageSelection(16).strLangauge = "Korean"
-        LanguageSelection(25).strLangauge = "Latvian"
-        LanguageSelection(9).strLangauge = "Norwegian"
-        LanguageSelection(17).strLangauge = "Polish"
-        LanguageSelection(10).strLangauge = "Portuguese"
-        LanguageSelection(21).strLangauge = "Romanian"
-        LanguageSelection(15).strLangauge = "Russian"
-        LanguageSelection(23).strLangauge = "Serbian"
-        LanguageSelection(28).strLangauge = "Slovak"
-        LanguageSelection(18).strLangauge = "Slovenian"
-        LanguageSelection(4).strLangauge = "Spanish"
-        LanguageSelection(8).strLangauge = "Swedish"
-        LanguageSelection(26).strLangauge = "Turkish"
+        LanguageSelection(29).strLanguage = "Albanian"
+        LanguageSelection(27).strLanguage = "Bulgarian"
+        LanguageSelection(13).strLanguage = "Chinese Simplified"
+        LanguageSelection(14).strLanguage = "Chinese Traditional"
+        LanguageSelection(24).strLanguage = "Croatian"
+        LanguageSelection(19).strLanguage = "Czech"
+        LanguageSelection(7).strLanguage = "Danish"
+        LanguageSelection(5).strLanguage = "Dutch"
+        LanguageSelection(1).strLanguage = "English"
+        LanguageSelection(11).strLanguage = "Finnish"
+        LanguageSelection(3).strLanguage = "French"
+        LanguageSelection(2).strLanguage = "German"
+        LanguageSelection(22).strLanguage = "Greek"
+        LanguageSelection(20).strLanguage = "Hungarian"
+        LanguageSelection(6).strLanguage = "Italian"
+        LanguageSelection(12).strLanguage = "Japanese"
+        LanguageSelection(16).strLanguage = "Korean"
+        LanguageSelection(25).strLanguage = "Latvian"
+        LanguageSelection(9).strLanguage = "Norwegian"
+        LanguageSelection(17).strLanguage = "Polish"
+        LanguageSelection(10).strLanguage = "Portuguese"
+        LanguageSelection(21).strLanguage = "Romanian"
+        LanguageSelection(15).strLanguage = "Russian"
+        LanguageSelection(23).strLanguage = "Serbian"
+        LanguageSelection(28).strLanguage = "Slovak"
+        LanguageSelection(18).strLanguage = "Slovenian"
+        LanguageSelection(4).strLanguage = "Spanish"
+        LanguageSelection(8).strLanguage = "Swedish"
+        LanguageSelection(26).strLanguage = "Turkish"
         USBConnect = 0
         Exit Sub
 error_handler:
@@ -366,7 +366,7 @@ error_handler:
                                 If LanguageSelection(Ix).intIndex = LanguageSelect Then
                                     ' FindString returns -1 when no item matches, and assigning -1
                                     ' to SelectedIndex clears the selection.
-                                    FoundIndex = cboLanguageSelect.FindString(LanguageSelection(Ix).strLangauge)
+                                    FoundIndex = cboLanguageSelect.FindString(LanguageSelection(Ix).strLanguage)
                                     cboLanguageSelect.Select(FoundIndex, 1)
                                     cboLanguageSelect.SelectedIndex = FoundIndex
                                     Ix = cboLanguageSelect.Items.Count + 1

@@ -109,7 +109,7 @@ Module ModGeneral
 
     Public Structure LanguageType
         Public intIndex As Integer                    'number of the language file
-        Public strLangauge As String              'language name
+        Public strLanguage As String              'language name
     End Structure
     ''' <summary>
     ''' Returns the MsgBox result. A code outside 0-56 shows nothing and returns 0. msg is inserted

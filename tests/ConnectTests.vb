@@ -5,8 +5,8 @@ Public Class ConnectTests
     <Fact>
     Public Sub StartFillsTheLanguageTable()
         WithMainForm(Sub(Form)
-                         Assert.Equal("English", LanguageSelection(1).strLangauge)
-                         Assert.Equal("Japanese", LanguageSelection(12).strLangauge)
+                         Assert.Equal("English", LanguageSelection(1).strLanguage)
+                         Assert.Equal("Japanese", LanguageSelection(12).strLanguage)
                          Assert.Equal(29, LanguageSelection(29).intIndex)
                      End Sub)
     End Sub
