@@ -93,15 +93,14 @@ Partial Friend Class frmMain
     Private Sub cmdAsciiExport_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdAsciiExport.Click
         Dim dTarget_Hgt As Double
         Dim ref_elv As Double
-        Dim TF_elv As Double
-        Dim KB_elv As Double
-        Dim delt_elev As Double
+        Dim DesignElv As Double
+        Dim HeightBack As Double
+        Dim HeightFFan As Double
         Dim do_delta As Double
-        ' Brackets are needed because CDate is a Visual Basic keyword.
-        Dim [cDate] As Short
+        Dim cDay As Short
         Dim cMonth As Short
         Dim cYear As Short
-        Dim cTime As Short
+        Dim cHour As Short
         Dim cMin As Short
         Dim header(13) As String
         Dim Header_byte(12) As Byte
@@ -112,9 +111,9 @@ Partial Friend Class frmMain
         Dim Delta_Hgt As Double
         Dim Input_Val As Double
 
-        Dim dSave_Elv As Double
+        Dim HeightFore As Double
         Dim AsciiFl As Short
-        Dim dsingle As Double
+        Dim HeightBFan As Double
 
         Dim path1 As String
         Dim File_selected As String, Fl_name As String
@@ -122,10 +121,10 @@ Partial Friend Class frmMain
         Dim iFileSize As Integer, iCount As Integer, iResult As Integer
         Dim count3 As Short, count2 As Integer, hitcount As Integer
         Dim block As Short, Str_len As Short
-        Dim sAppend As String, sLine As String, Fl_date As String
-        Dim sSingle As String
+        Dim sAppend As String, sLine As String, LastMode As String
+        Dim LastRefElv As String
         Dim MyMsg As Object, Myline As String
-        Dim Fl_Str As Object, Append_str As String
+        Dim Fl_Str As Object, LastHeading As String
         Dim FileNo As Short
         Dim fileName As String
 
@@ -143,20 +142,20 @@ Partial Friend Class frmMain
         ref_elv = 0
         Delta_Hgt = 0
         dTarget_Hgt = 0
-        TF_elv = 0
-        dsingle = 0
-        delt_elev = 0
-        KB_elv = 0
-        dSave_Elv = 0
+        DesignElv = 0
+        HeightBFan = 0
+        HeightFFan = 0
+        HeightBack = 0
+        HeightFore = 0
         do_delta = 0
-        Fl_date = ""
-        Append_str = ""
-        sSingle = ""
+        LastMode = ""
+        LastHeading = ""
+        LastRefElv = ""
 
         cMonth = VB.Month(Today)
         cYear = VB.Year(Today)
-        [cDate] = VB.Day(Today)
-        cTime = Hour(VB.Now)
+        cDay = VB.Day(Today)
+        cHour = Hour(VB.Now)
         cMin = Minute(VB.Now)
         ' E_RECORD.TXT is a relative path, so this makes the download land in the application
         ' folder.
@@ -172,8 +171,8 @@ Partial Friend Class frmMain
             Fl_Str = "*.txt"
             cmDialog1Open.FilterIndex = 2
             cmDialog1Save.FilterIndex = 2
-            cmDialog1Open.FileName = "ASCII_" & [cDate] & cMonth & cYear & " " & cTime & "h" & cMin & ".txt"
-            cmDialog1Save.FileName = "ASCII_" & [cDate] & cMonth & cYear & " " & cTime & "h" & cMin & ".txt"
+            cmDialog1Open.FileName = "ASCII_" & cDay & cMonth & cYear & " " & cHour & "h" & cMin & ".txt"
+            cmDialog1Save.FileName = "ASCII_" & cDay & cMonth & cYear & " " & cHour & "h" & cMin & ".txt"
             cmDialog1Save.CreatePrompt = True
             cmDialog1Open.CheckFileExists = False
             cmDialog1Open.CheckPathExists = False
@@ -270,7 +269,7 @@ Partial Friend Class frmMain
                         count3 = 11
                     End If
                 Loop
-                sAppend = "Sprinter: Ascii Data Report, " & [cDate] & "-" & cMonth & "-" & cYear & " " & cTime & "h" & cMin & vbCrLf & vbCrLf
+                sAppend = "Sprinter: Ascii Data Report, " & cDay & "-" & cMonth & "-" & cYear & " " & cHour & "h" & cMin & vbCrLf & vbCrLf
                 Str_len = Len(sAppend)
                 FilePut(AsciiFl, sAppend, temp_Long)
                 ' FilePut positions are 1-based byte offsets. They are advanced here by the
@@ -370,7 +369,7 @@ Partial Friend Class frmMain
                             End If
                         Loop
                         If CShort(header(7)) = 3 And CShort(header(8)) = 0 Then
-                            Fl_date = "Ht-Delta"
+                            LastMode = "Ht-Delta"
                             header(7) = "Target"
                             ' Target delta is the latest reference reading minus this reading,
                             ' e.g. 1500 - 1200 = 300 mm. Before any reference record ref_elv is 0,
@@ -378,45 +377,45 @@ Partial Friend Class frmMain
                             temp_Double = ref_elv - CDbl(header(3))
                             header(13) = CStr(temp_Double)
                         ElseIf CShort(header(7)) = 2 And CShort(header(8)) = 1 Then
-                            Fl_date = "Ht-Delta"
+                            LastMode = "Ht-Delta"
                             header(7) = "Ref"
                             ref_elv = CDbl(header(3))
                         ElseIf CShort(header(7)) = 2 And CShort(header(8)) = 0 Then
-                            Fl_date = "Ht/Dist"
+                            LastMode = "Ht/Dist"
                             header(7) = ""
                         ElseIf CShort(header(7)) = 41 Or CShort(header(7)) = 42 And CShort(header(8)) = 1 Then
-                            Fl_date = "BF"
+                            LastMode = "BF"
                             If CShort(header(7)) = 41 Then
                                 header(7) = "B"
-                                KB_elv = CDbl(header(3))
+                                HeightBack = CDbl(header(3))
                             Else
                                 header(7) = "F"
-                                dSave_Elv = CDbl(header(3))
-                                temp_Double = KB_elv - dSave_Elv
+                                HeightFore = CDbl(header(3))
+                                temp_Double = HeightBack - HeightFore
                                 header(13) = CStr(temp_Double)
 
                             End If
                         ElseIf CShort(header(7)) = 51 Or CShort(header(7)) = 52 Or CShort(header(7)) = 53 Or CShort(header(7)) = 54 Or CShort(header(7)) = 55 Then
-                            Fl_date = "BFFB"
+                            LastMode = "BFFB"
                             If CShort(header(7)) = 51 Then
                                 header(7) = "B"
-                                KB_elv = CDbl(header(3))
+                                HeightBack = CDbl(header(3))
                             ElseIf CShort(header(7)) = 52 Then
                                 header(7) = "F"
-                                dSave_Elv = CDbl(header(3))
+                                HeightFore = CDbl(header(3))
                             ElseIf CShort(header(7)) = 53 Then
                                 header(7) = "F"
-                                dsingle = CDbl(header(3))
+                                HeightBFan = CDbl(header(3))
                             ElseIf CShort(header(7)) = 54 Then
                                 header(7) = "B"
-                                delt_elev = CDbl(header(3))
+                                HeightFFan = CDbl(header(3))
                             ElseIf CShort(header(7)) = 55 Then
                                 header(7) = "BFFB-Mean"
                                 ' Mean height difference is ((B1 + B2) - (F1 + F2)) / 2. With B1
                                 ' 1500, F1 1200, F2 1210 and B2 1510 mm, (2410 - 3010) / -2 = 300
                                 ' mm. The four readings persist across records, so a 55 record
                                 ' uses the latest 51 to 54 values seen.
-                                Delta_Hgt = (((dSave_Elv + dsingle - (KB_elv + delt_elev)) / (-2)))
+                                Delta_Hgt = (((HeightFore + HeightBFan - (HeightBack + HeightFFan)) / (-2)))
                                 ' The mean row shows only the height difference, so reading and
                                 ' distance are cleared.
                                 header(3) = ""
@@ -424,33 +423,33 @@ Partial Friend Class frmMain
                                 header(13) = CStr(Delta_Hgt)
                             End If
                         ElseIf CShort(header(7)) = 61 Or CShort(header(7)) = 62 Or CShort(header(7)) = 63 Then
-                            Fl_date = "BIF"
+                            LastMode = "BIF"
                             If CShort(header(7)) = 61 Then
                                 header(7) = "B"
-                                KB_elv = CDbl(header(3))
+                                HeightBack = CDbl(header(3))
                             ElseIf CShort(header(7)) = 62 Then
                                 header(7) = "F"
-                                dSave_Elv = CDbl(header(3))
-                                temp_Double = KB_elv - dSave_Elv
+                                HeightFore = CDbl(header(3))
+                                temp_Double = HeightBack - HeightFore
                                 header(13) = CStr(temp_Double)
                             ElseIf CShort(header(7)) = 63 Then
                                 header(7) = "I"
-                                dsingle = CDbl(header(3))
-                                temp_Double = KB_elv - dsingle
+                                HeightBFan = CDbl(header(3))
+                                temp_Double = HeightBack - HeightBFan
                                 header(13) = CStr(temp_Double)
                             End If
                         ElseIf CShort(header(7)) = 101 Or CShort(header(7)) = 102 Or CShort(header(7)) = 103 Then
-                            ' sSingle holds field 10 of the last CF record. Field 8 equal to 1
+                            ' LastRefElv holds field 10 of the last CF record. Field 8 equal to 1
                             ' starts a CF-Ref group, and a changed field 10 starts a CF_D_Elv
                             ' group, each getting its own section heading.
                             If CShort(header(8)) = 1 Then
-                                Fl_date = "CF-Ref"
-                                sSingle = header(10)
-                            ElseIf StrComp(header(10), sSingle) <> 0 Then
-                                Fl_date = "CF_D_Elv"
-                                sSingle = header(10)
+                                LastMode = "CF-Ref"
+                                LastRefElv = header(10)
+                            ElseIf StrComp(header(10), LastRefElv) <> 0 Then
+                                LastMode = "CF_D_Elv"
+                                LastRefElv = header(10)
                             Else
-                                Fl_date = "CF"
+                                LastMode = "CF"
                             End If
                             If CShort(header(7)) = 101 Then
                                 header(7) = "CF-Ref"
@@ -462,22 +461,22 @@ Partial Friend Class frmMain
                             ' ref_elv is shared with the Ht-Delta mode, so a CF record replaces
                             ' the reference that later Target records subtract from.
                             ref_elv = CDbl(header(9))
-                            TF_elv = CDbl(header(10))
+                            DesignElv = CDbl(header(10))
                             ' Cut/fill is field 10 minus field 9. A negative result goes to Cut
                             ' (11) as its magnitude, and zero or positive goes to Fill (12). With
                             ' field 9 at 10200 and field 10 at 10000 mm, Cut is 200.
-                            temp_Double = TF_elv - ref_elv
+                            temp_Double = DesignElv - ref_elv
                             If temp_Double < 0 Then
                                 header(11) = CStr(System.Math.Abs(temp_Double))
                             Else
                                 header(12) = CStr(System.Math.Abs(temp_Double))
                             End If
                         End If
-                        ' Fl_date is not reset per record, so a record whose code matches no mode
+                        ' LastMode is not reset per record, so a record whose code matches no mode
                         ' stays under the previous heading and keeps that mode's column rules.
-                        If Fl_date <> Append_str Then
-                            Append_str = Fl_date
-                            sAppend = Fl_date & vbCrLf
+                        If LastMode <> LastHeading Then
+                            LastHeading = LastMode
+                            sAppend = LastMode & vbCrLf
                             Str_len = Len(sAppend)
                             FilePut(AsciiFl, sAppend, temp_Long)
                             temp_Long = temp_Long + Str_len
@@ -507,10 +506,10 @@ Partial Friend Class frmMain
                             header(9) = UnitConversion(Input_Val, UnitVal)
                         End If
 
-                        If Fl_date = "CF-Ref" Then
+                        If LastMode = "CF-Ref" Then
                             ' Field 10 is shown only for CF and CF_D_Elv groups.
                             header(10) = ""
-                        ElseIf Fl_date = "CF_D_Elv" Or Fl_date = "CF" Then
+                        ElseIf LastMode = "CF_D_Elv" Or LastMode = "CF" Then
                             If Len(header(10)) > 0 Then
                                 Input_Val = CDbl(header(10))
                                 header(10) = UnitConversion(Input_Val, UnitVal)
@@ -520,24 +519,24 @@ Partial Friend Class frmMain
                         End If
 
                         ' CF-Ref rows show no derived columns.
-                        If Len(header(11)) > 0 And Not Fl_date = "CF-Ref" Then
+                        If Len(header(11)) > 0 And Not LastMode = "CF-Ref" Then
                             Input_Val = CDbl(header(11))
                             header(11) = UnitConversion(Input_Val, UnitVal)
-                        ElseIf Fl_date = "CF-Ref" Then
+                        ElseIf LastMode = "CF-Ref" Then
                             header(11) = ""
                         End If
 
-                        If Len(header(12)) > 0 And Not Fl_date = "CF-Ref" Then
+                        If Len(header(12)) > 0 And Not LastMode = "CF-Ref" Then
                             Input_Val = CDbl(header(12))
                             header(12) = UnitConversion(Input_Val, UnitVal)
-                        ElseIf Fl_date = "CF-Ref" Then
+                        ElseIf LastMode = "CF-Ref" Then
                             header(12) = ""
                         End If
 
-                        If Len(header(13)) > 0 And Not Fl_date = "CF-Ref" Then
+                        If Len(header(13)) > 0 And Not LastMode = "CF-Ref" Then
                             Input_Val = CDbl(header(13))
                             header(13) = UnitConversion(Input_Val, UnitVal)
-                        ElseIf Fl_date = "CF-Ref" Then
+                        ElseIf LastMode = "CF-Ref" Then
                             header(13) = ""
                         End If
 

@@ -64,12 +64,12 @@ Partial Friend Class frmMain
 		'Elevation
 		Dim Elevation As Double
 		
-		'Delta Height
-		Dim DeltaH As Double
+		'Design Elevation
+		Dim DesignElv As Double
 		
 		'Last Mode
 		Dim LastMode As String
-		Dim LastMode1 As String
+		Dim LastHeading As String
 		Dim LastRefElv As String
 		
 		'Declaration of error variables
@@ -91,7 +91,7 @@ Partial Friend Class frmMain
 		Elevation = 0
 		HeightBFFB = 0
 		Height = 0
-		DeltaH = 0
+		DesignElv = 0
 		HeightBFan = 0
 		HeightFFan = 0
 		HeightBack = 0
@@ -99,7 +99,7 @@ Partial Friend Class frmMain
 		HeightBF = 0
 		
 		LastMode = ""
-		LastMode1 = ""
+		LastHeading = ""
 		LastRefElv = ""
 		
 		Month_Renamed = VB.Month(Today)
@@ -478,11 +478,11 @@ Partial Friend Class frmMain
 							' This overwrites the elevation a later Ht-Delta target is measured
 							' against.
 							Elevation = ExportData(9)
-							DeltaH = ExportData(10)
+							DesignElv = ExportData(10)
 							' Negative values go to Cut (column 11), and zero or positive values
 							' to Fill (column 12). Field 9 = 2.000 and field 10 = 1.750 give
 							' -0.250, so Cut shows 0.250.
-							TempVar = DeltaH - Elevation
+							TempVar = DesignElv - Elevation
 							If TempVar < 0 Then
 								ExportData(11) = Math.Abs(TempVar)
 							Else
@@ -493,9 +493,9 @@ Partial Friend Class frmMain
 						
 						' A mode label takes a row of its own only when the mode changes. Records
 						' with unrecognised codes keep the previous mode.
-						If LastMode <> LastMode1 Then
+						If LastMode <> LastHeading Then
 							ExcApp.Worksheets(SheetName).Cells(TempArraySize, 1) = LastMode
-							LastMode1 = LastMode
+							LastHeading = LastMode
 							TempArraySize = TempArraySize + 1
 						End If
 						
