@@ -91,12 +91,10 @@ Partial Friend Class frmMain
     End Function
 
     Private Sub cmdAsciiExport_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdAsciiExport.Click
-        Dim dTarget_Hgt As Double
         Dim ref_elv As Double
         Dim DesignElv As Double
         Dim HeightBack As Double
         Dim HeightFFan As Double
-        Dim do_delta As Double
         Dim cDay As Short
         Dim cMonth As Short
         Dim cYear As Short
@@ -115,16 +113,15 @@ Partial Friend Class frmMain
         Dim AsciiFl As Short
         Dim HeightBFan As Double
 
-        Dim path1 As String
-        Dim File_selected As String, Fl_name As String
+        Dim File_selected As String
         Dim OutputFl As Short
-        Dim iFileSize As Integer, iCount As Integer, iResult As Integer
-        Dim count3 As Short, count2 As Integer, hitcount As Integer
+        Dim iFileSize As Integer, iCount As Integer
+        Dim count3 As Short, count2 As Integer
         Dim block As Short, Str_len As Short
         Dim sAppend As String, sLine As String, LastMode As String
         Dim LastRefElv As String
         Dim MyMsg As Object, Myline As String
-        Dim Fl_Str As Object, LastHeading As String
+        Dim LastHeading As String
         Dim FileNo As Short
         Dim fileName As String
 
@@ -141,13 +138,11 @@ Partial Friend Class frmMain
 
         ref_elv = 0
         Delta_Hgt = 0
-        dTarget_Hgt = 0
         DesignElv = 0
         HeightBFan = 0
         HeightFFan = 0
         HeightBack = 0
         HeightFore = 0
-        do_delta = 0
         LastMode = ""
         LastHeading = ""
         LastRefElv = ""
@@ -161,14 +156,12 @@ Partial Friend Class frmMain
         ' folder.
         ChDir(My.Application.Info.DirectoryPath)
         ChDrive(My.Application.Info.DirectoryPath)
-        path1 = My.Application.Info.DirectoryPath
         fileName = "E_RECORD.TXT"
 
         OutputFl = 0
         Do While OutputFl = 0
             cmDialog1Open.Filter = ("ASCII data files (*.txt)|*.txt")
             cmDialog1Save.Filter = ("ASCII data files (*.txt)|*.txt")
-            Fl_Str = "*.txt"
             cmDialog1Open.FilterIndex = 2
             cmDialog1Save.FilterIndex = 2
             cmDialog1Open.FileName = "ASCII_" & cDay & cMonth & cYear & " " & cHour & "h" & cMin & ".txt"
@@ -181,12 +174,11 @@ Partial Friend Class frmMain
             cmDialog1Save.FileName = cmDialog1Open.FileName
             If Len(cmDialog1Open.FileName) > 4 Then
                 File_selected = cmDialog1Open.FileName
-                Fl_name = Mid$(File_selected, Len(CurDir(Nothing)) + 2)
             Else
                 Exit Sub
             End If
 
-            iResult = USBGetUnit(UnitVal)
+            USBGetUnit(UnitVal)
             MyMsg = "Requesting Datafile from instrument" & vbCrLf
             rtbDataExport.Text = MyMsg
 
@@ -196,7 +188,6 @@ Partial Friend Class frmMain
             Next count2
             iFileSize = USBGetFileSize(Header_byte(0))
             If (iFileSize <= 0) Or (iFileSize > 100000) Then
-                block = 0
                 For block = 0 To 10
                     iFileSize = USBGetFileSize(Header_byte(0))
                     If iFileSize > 0 And iFileSize < 100000 Then
@@ -336,8 +327,6 @@ Partial Friend Class frmMain
                 FilePut(AsciiFl, sAppend, temp_Long)
                 temp_Long = temp_Long + Str_len
                 sAppend = ""
-
-                hitcount = 5
 
                 MyMsg = MyMsg + "Exporting Data to the Ascii File" + vbCr + vbLf
                 rtbDataExport.Text = MyMsg
@@ -480,7 +469,6 @@ Partial Friend Class frmMain
                             Str_len = Len(sAppend)
                             FilePut(AsciiFl, sAppend, temp_Long)
                             temp_Long = temp_Long + Str_len
-                            hitcount = hitcount + 1
                         End If
                         If CShort(header(5)) = 1 Then
                             header(5) = "Inverted"
@@ -570,7 +558,6 @@ Partial Friend Class frmMain
                         Str_len = Len(sAppend)
                         FilePut(AsciiFl, sAppend, temp_Long)
                         temp_Long = temp_Long + Str_len
-                        hitcount = hitcount + 1
                     End If
                 Loop
                 FileClose(FileNo)

@@ -40,12 +40,6 @@ Partial Friend Class frmMain
 		Dim Minute_Renamed As Short
 		
 		'Variables for additional analyses
-		'Height
-		Dim Height As Double
-		
-		'Height BF
-		Dim HeightBF As Double
-		
 		'Height BFFB
 		Dim HeightBFFB As Double
 		
@@ -72,15 +66,9 @@ Partial Friend Class frmMain
 		Dim LastHeading As String
 		Dim LastRefElv As String
 		
-		'Declaration of error variables
-		Dim Errorhandling As Short
-		Dim Text As String
-		
 		' When USBConnect is 0 the routine stops with error 21 before any file or Excel work.
 		If USBConnect = 0 Then
-			Errorhandling = 21
-			Text = ""
-			Errorhandler(Errorhandling, Text)
+			Errorhandler(21, "")
 			Exit Sub
 		End If
 		
@@ -90,13 +78,11 @@ Partial Friend Class frmMain
 		
 		Elevation = 0
 		HeightBFFB = 0
-		Height = 0
 		DesignElv = 0
 		HeightBFan = 0
 		HeightFFan = 0
 		HeightBack = 0
 		HeightFore = 0
-		HeightBF = 0
 		
 		LastMode = ""
 		LastHeading = ""
@@ -114,8 +100,6 @@ Partial Friend Class frmMain
 		' executable's folder. ChDir alone does not switch the current drive.
 		ChDrive(My.Application.Info.DirectoryPath)
 		
-		Dim Path As String
-		Path = My.Application.Info.DirectoryPath
 		'Declaration of variable: Sprinter
 		'Variables to communicate with the instrument
 		
@@ -134,7 +118,6 @@ Partial Friend Class frmMain
 		ExportFileString = "E_RECORD.TXT"
 		DataTransferMode = 0
 		
-		Dim Result As Integer
 		Do While DataTransferMode = 0
 			
 			'Declaration of USB variables
@@ -149,7 +132,7 @@ Partial Friend Class frmMain
 			
 			'Handler for communication with PC
 			
-			Result = USBGetUnit(UnitVal)
+			USBGetUnit(UnitVal)
 			
 			DialogBox = "Requesting Datafile from instrument" & vbCrLf
 			rtbDataExport.Text = DialogBox
@@ -169,8 +152,6 @@ Partial Friend Class frmMain
 			' reads and accepts only 1 to 99999.
 			If SizeHelp <= 0 Or SizeHelp > 100000 Then
 				
-				Loopy = 0
-				
 				For Loopy = 0 To 10
 					
 					SizeHelp = USBGetFileSize(ByteArray(0))
@@ -184,9 +165,7 @@ Partial Friend Class frmMain
 				' A successful retry sets Loopy to 99, and Next then raises it to 100. If every
 				' retry fails the loop ends with Loopy at 11.
 				If Loopy < 99 Then
-					Errorhandling = 53
-					Text = ""
-					Errorhandler(Errorhandling, Text)
+					Errorhandler(53, "")
 					DialogBox = DialogBox & "No measurement Data / Filesize invalid" & vbCrLf
 					DialogBox = DialogBox & "Data export cancelled" & vbCrLf
 					rtbDataExport.Text = DialogBox
