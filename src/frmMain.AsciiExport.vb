@@ -117,7 +117,7 @@ Partial Friend Class frmMain
         Dim OutputFl As Short
         Dim iFileSize As Integer, iCount As Integer
         Dim count3 As Short, count2 As Integer
-        Dim block As Short, Str_len As Short
+        Dim Retry As Short, Str_len As Short
         Dim sAppend As String, sLine As String, LastMode As String
         Dim LastRefElv As String
         Dim MyMsg As Object, Myline As String
@@ -188,16 +188,16 @@ Partial Friend Class frmMain
             Next count2
             iFileSize = USBGetFileSize(Header_byte(0))
             If (iFileSize <= 0) Or (iFileSize > 100000) Then
-                For block = 0 To 10
+                For Retry = 0 To 10
                     iFileSize = USBGetFileSize(Header_byte(0))
                     If iFileSize > 0 And iFileSize < 100000 Then
-                        ' Setting block to 99 ends the For loop early. Next leaves it at 100 after
+                        ' Setting Retry to 99 ends the For loop early. Next leaves it at 100 after
                         ' a hit and at 11 when every retry failed, so only the latter reports
                         ' error 53.
-                        block = 99
+                        Retry = 99
                     End If
-                Next block
-                If block < 99 Then
+                Next Retry
+                If Retry < 99 Then
                     Call Errorhandler(53, "")
                     MyMsg = MyMsg + "No measurement Data / Filesize invalid" + vbCr + vbLf
                     MyMsg = MyMsg + "Data export cancelled" + vbCr + vbLf

@@ -103,7 +103,7 @@ Partial Friend Class frmMain
 		'Declaration of variable: Sprinter
 		'Variables to communicate with the instrument
 		
-		Dim Loopy As Short
+		Dim Retry As Short
 		
 		Dim DataTransferMode As Short
 		Dim ExportFileString As String
@@ -152,19 +152,19 @@ Partial Friend Class frmMain
 			' reads and accepts only 1 to 99999.
 			If SizeHelp <= 0 Or SizeHelp > 100000 Then
 				
-				For Loopy = 0 To 10
+				For Retry = 0 To 10
 					
 					SizeHelp = USBGetFileSize(ByteArray(0))
 					
 					If SizeHelp > 0 And SizeHelp < 100000 Then
-						Loopy = 99
+						Retry = 99
 					End If
 					
-				Next Loopy
+				Next Retry
 				
-				' A successful retry sets Loopy to 99, and Next then raises it to 100. If every
-				' retry fails the loop ends with Loopy at 11.
-				If Loopy < 99 Then
+				' A successful retry sets Retry to 99, and Next then raises it to 100. If every
+				' retry fails the loop ends with Retry at 11.
+				If Retry < 99 Then
 					Errorhandler(53, "")
 					DialogBox = DialogBox & "No measurement Data / Filesize invalid" & vbCrLf
 					DialogBox = DialogBox & "Data export cancelled" & vbCrLf
