@@ -21,7 +21,7 @@ Partial Friend Class frmMain
             FontView.ShowPlusMinus = True
             FontView.SelectedNode = FontView.Nodes(FontView.Nodes.Count - 1)
             K_Count = K_Count + 1
-            For Ix = 1 To 6
+            For Ix = 1 To No_File_Properties
                 OutputText = Trim(Font_Array(Ix))
                 Select Case Ix
                     Case 1
@@ -52,9 +52,7 @@ Partial Friend Class frmMain
 
 
     Private Sub frmMain_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-        Dim ErrValue As Object
         Dim Ix As Short
-        Dim DirName As New VB6.FixedLengthString(40)
 
         On Error GoTo error_handler
         gblnInit = False
@@ -120,11 +118,8 @@ Partial Friend Class frmMain
         USBConnect = 0
         Exit Sub
 error_handler:
-        Dim strErr As String = CStr(ErrValue)
-        Trap_err_Handler(strErr)
-        Dim ret_ind As Short = 3
-        strErr = ""
-        Errorhandler(ret_ind, strErr)
+        Trap_err_Handler("")
+        Errorhandler(3, "")
 
     End Sub
 
@@ -161,7 +156,7 @@ error_handler:
             LayoutView.ShowPlusMinus = True
             LayoutView.SelectedNode = LayoutView.Nodes(LayoutView.Nodes.Count - 1)
             K_Count = K_Count + 1
-            For Ix = 1 To 6
+            For Ix = 1 To No_File_Properties
                 OutputText = Trim(Layout_Array(Ix))
                 Select Case Ix
                     Case 1
@@ -194,9 +189,7 @@ error_handler:
     Private Sub mnuManualRecovery_Click(ByRef Index As Short)
         ' USBConnect is 0 until a successful connect sets it to -1.
         If USBConnect = 0 Then
-            Dim ret_ind As Short = 21
-            Dim Errcase As String = "" 'use default text
-            Errorhandler(ret_ind, Errcase)
+            Errorhandler(21, "") 'use default text
         Else
             frmManualRecovery.ShowDialog()
         End If
@@ -243,10 +236,8 @@ error_handler:
 
     Private Sub mnuUSBConnect_Click(ByRef Index As Short)
         Dim DescriptString As String
-        Dim MsgStyle As String
         Dim ProdId As String
         Dim Ix As Short
-        Dim Checksum As Short
         Dim FoundIndex As Integer
         ' Declared with upper bound 12, this holds 13 bytes. The 12-character file names fill
         ' bytes 0-11 and byte 12 stays 0.
@@ -263,11 +254,9 @@ error_handler:
             Case 0 ' Connection
                 ProdId = "INSTRUMENT CONNECT"
                 DescriptString = "Connect USB Cable and Switch On Instrument " & vbCrLf & "Press ENTER or Click OK when USB ICON appears on Display"
-                MsgStyle = CStr(65)
-                ' Style 65 is OK/Cancel plus the information icon. A return value of 1 means OK
-                ' was clicked, and anything else skips the whole connect.
-                Ix = MsgBox(DescriptString, CDbl(MsgStyle), ProdId)
-                If Ix = 1 Then
+                ' Anything but OK skips the whole connect.
+                Ix = MsgBox(DescriptString, MsgBoxStyle.OkCancel + MsgBoxStyle.Information, ProdId)
+                If Ix = MsgBoxResult.Ok Then
                     Application.DoEvents()
                     ' The backup is taken before InitInstrument replaces the globals. It only
                     ' happens when a serial is already known, so an empty reading never overwrites
@@ -301,21 +290,21 @@ error_handler:
                                 For Ix = 1 To 12 ' with Product Name
                                     LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrProdName & StrDup(12, Chr(0)), Ix, 1)))
                                 Next Ix
-                                Checksum = USBSetProductName(LBuf_ram_array(0))
+                                USBSetProductName(LBuf_ram_array(0))
                                 ' The buffer is reused, so only bytes 0-7 are overwritten here and
                                 ' bytes 8-11 still hold the product name.
                                 For Ix = 1 To 8 ' with ProductType
                                     LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrProdType & StrDup(8, Chr(0)), Ix, 1)))
                                 Next Ix
-                                Checksum = USBSetProductType(LBuf_ram_array(0))
+                                USBSetProductType(LBuf_ram_array(0))
 
                                 For Ix = 1 To 8 ' with Serial Number
                                     LBuf_ram_array(Ix - 1) = CByte(Asc(Mid(gstrSerNo & StrDup(8, Chr(0)), Ix, 1)))
                                 Next Ix
-                                Checksum = USBSetSerialNo(LBuf_ram_array(0))
+                                USBSetSerialNo(LBuf_ram_array(0))
 
                                 ' Saving comes after all three identity fields have been written.
-                                Checksum = USBSaveSettings()
+                                USBSaveSettings()
                             End If
                         End If
 
@@ -323,13 +312,13 @@ error_handler:
                         Application.DoEvents()
 
                         'Get the Unit usage from the Instrument
-                        Checksum = USBGetUnit(UnitVal)
+                        USBGetUnit(UnitVal)
                         ' UnitVal is used directly as an index into the radio button array, so it
                         ' must be one of that array's indexes.
                         optUnit(UnitVal).Checked = True
 
                         'Get the Rounding to use in Measure Screen
-                        Checksum = USBGetRounding(Rounding)
+                        USBGetRounding(Rounding)
                         ' Rounding values 4 and 5 both select the second entry. Every other value,
                         ' including unknown ones, selects the first.
                         If Rounding = 4 Or Rounding = 5 Then
@@ -342,11 +331,11 @@ error_handler:
                         If (InstrPlus = 1 And StrComp(txtFirmwareVer.Text, "P02.05.03", CompareMethod.Binary) >= 0) And ((gstrProdName = "Sprinter50") Or (gstrProdName = "Sprinter150") Or (gstrProdName = "Sprinter250")) Then
 
                             'Get the Average No from the Instrument
-                            Checksum = USBGetAverageNr(AverageNr)
+                            USBGetAverageNr(AverageNr)
                             txtAverageNo.Text = CStr(AverageNr)
 
                             'Get the Inverse Staff from the Instrument
-                            Checksum = USBGetInverseStaff(StaffPos)
+                            USBGetInverseStaff(StaffPos)
                             ' The instrument value maps as 0 to index 0 and 2 to index 2. Any
                             ' other value shows index 1.
                             If StaffPos = 2 Then
@@ -359,7 +348,7 @@ error_handler:
 
 
                             'Get the Language Setting from the Instrument
-                            Checksum = USBGetLanguage(LanguageSelect)
+                            USBGetLanguage(LanguageSelect)
 
                             'Set Language
                             For Ix = 0 To cboLanguageSelect.Items.Count
@@ -374,7 +363,7 @@ error_handler:
                             Next Ix
 
                             'Get the Contrast Setting from the Instrument
-                            Checksum = USBGetContrast(ContrastSelect)
+                            USBGetContrast(ContrastSelect)
 
                             'Set Contrast
                             For Ix = 0 To cboContrast.Items.Count - 1
@@ -424,10 +413,10 @@ error_handler:
                             If DevNum > 10 Then
                                 ' get space for file
                                 ReDim FontData(DevNum)
-                                Checksum = USBGetFile(LDev_nam_array(0), FontData(0), DevNum)
+                                USBGetFile(LDev_nam_array(0), FontData(0), DevNum)
 
                                 'And get version data from it
-                                Checksum = GetVersion_Instr(FontData, DevNum, Font_Array)
+                                GetVersion_Instr(FontData, DevNum, Font_Array)
 
                                 'Load Font Data to Screen
                                 FontView_Enter(FontView, New System.EventArgs())
@@ -442,10 +431,10 @@ error_handler:
                             If DevNum > 10 Then
                                 ReDim LayoutData(DevNum)
                                 ' Load all of file
-                                Checksum = USBGetFile(LDev_nam_array(0), LayoutData(0), DevNum)
+                                USBGetFile(LDev_nam_array(0), LayoutData(0), DevNum)
 
                                 'Get version data from it
-                                Checksum = GetVersion_Instr(LayoutData, DevNum, Layout_Array)
+                                GetVersion_Instr(LayoutData, DevNum, Layout_Array)
                                 'Load Layout Data to Screen
                                 LayoutView_Enter(LayoutView, New System.EventArgs())
                             End If
@@ -503,12 +492,8 @@ error_handler:
         End Select
         Exit Sub
 error_handler:
-        Dim strErr As String = CStr(FontLoadHandle)
-        Trap_err_Handler(strErr)
-        Dim ret_ind As Short = 4
-        strErr = "" 'use default text
-
-        Call Errorhandler(ret_ind, strErr)
+        Trap_err_Handler(CStr(FontLoadHandle))
+        Call Errorhandler(4, "") 'use default text
 
         FileClose(FontLoadHandle)
     End Sub
@@ -519,8 +504,6 @@ error_handler:
         Dim Inpt_String As Object
         Dim Read_Pos_Start As Object
         Dim Ix As Object
-        Dim Checksum As Short
-        Checksum = 0
         'first set pointer to near end of file
         Read_Pos_Start = Filesize - 4
         ' If the line feed is at position p, this loop stops with File_Read_Pos at p - 1, because
@@ -536,14 +519,11 @@ error_handler:
             Read_Pos_Start = Read_Pos_Start - 1
             File_Read_Pos = Read_Pos_Start
         Loop
-        Dim Fileindex As Integer
         VersionString = ""
-        Fileindex = 1
         ' This runs up to Filesize inclusive. The callers size the buffer with ReDim (DevNum),
         ' which gives DevNum + 1 elements, so index Filesize is still inside the array.
         For Ix = File_Read_Pos + 4 To Filesize
             VersionString = VersionString & Chr(FileData(Ix))
-            Fileindex = Fileindex + 1
         Next Ix
         'declare parameter spread listing
         Param_Array(1, 1) = 10
@@ -559,7 +539,7 @@ error_handler:
         Param_Array(6, 1) = 52
         Param_Array(6, 2) = 15
         'cut substrings and save in array
-        For Ix = 1 To 6
+        For Ix = 1 To No_File_Properties
             ' Mid returns a shorter or empty string when VersionString is too short, so a short
             ' tail leaves blank fields without raising an error.
             Descr_Array(Ix) = Mid(VersionString, Param_Array(Ix, 1), Param_Array(Ix, 2))
