@@ -398,7 +398,7 @@ error_handler:
 
                         End If
 
-                        Dim DevNum As Integer
+                        Dim FileSize As Integer
                         'retrieve font- and layout version
                         If StrComp(txtFirmwareVer.Text, "04.05.01") >= 0 And Not StrComp(txtFirmwareVer.Text, "01.01.01") = 0 And Not StrComp(txtFirmwareVer.Text, "10.10.10") = 0 Then 'if the flash info is invalid, name is '?' and vers is "10.10.10" when the sprinter starts
                             ' The name must be exactly 12 characters; a shorter one makes Asc fail
@@ -407,16 +407,16 @@ error_handler:
                             For Ix = 1 To 12
                                 LDev_nam_array(Ix - 1) = CByte(Asc(Mid(FontFile, Ix, 1)))
                             Next Ix
-                            DevNum = USBGetFileSize(LDev_nam_array(0))
+                            FileSize = USBGetFileSize(LDev_nam_array(0))
                             ' Files of 10 bytes or less are skipped, and the tree keeps whatever
                             ' it showed before.
-                            If DevNum > 10 Then
+                            If FileSize > 10 Then
                                 ' get space for file
-                                ReDim FontData(DevNum)
-                                USBGetFile(LDev_nam_array(0), FontData(0), DevNum)
+                                ReDim FontData(FileSize)
+                                USBGetFile(LDev_nam_array(0), FontData(0), FileSize)
 
                                 'And get version data from it
-                                GetVersion_Instr(FontData, DevNum, Font_Array)
+                                GetVersion_Instr(FontData, FileSize, Font_Array)
 
                                 'Load Font Data to Screen
                                 FontView_Enter(FontView, New System.EventArgs())
@@ -427,14 +427,14 @@ error_handler:
                             For Ix = 1 To 12
                                 LDev_nam_array(Ix - 1) = CByte(Asc(Mid(LayoutFile, Ix, 1)))
                             Next Ix
-                            DevNum = USBGetFileSize(LDev_nam_array(0))
-                            If DevNum > 10 Then
-                                ReDim LayoutData(DevNum)
+                            FileSize = USBGetFileSize(LDev_nam_array(0))
+                            If FileSize > 10 Then
+                                ReDim LayoutData(FileSize)
                                 ' Load all of file
-                                USBGetFile(LDev_nam_array(0), LayoutData(0), DevNum)
+                                USBGetFile(LDev_nam_array(0), LayoutData(0), FileSize)
 
                                 'Get version data from it
-                                GetVersion_Instr(LayoutData, DevNum, Layout_Array)
+                                GetVersion_Instr(LayoutData, FileSize, Layout_Array)
                                 'Load Layout Data to Screen
                                 LayoutView_Enter(LayoutView, New System.EventArgs())
                             End If
@@ -501,7 +501,7 @@ error_handler:
     Private Function GetVersion_Instr(ByRef FileData() As Byte, ByRef Filesize As Integer, ByRef Descr_Array() As String) As Short
         Dim VersionString As String
         Dim Param_Array(6, 2) As Short
-        Dim Inpt_String As Object
+        Dim DataVal As Object
         Dim Read_Pos_Start As Object
         Dim Ix As Object
         'first set pointer to near end of file
@@ -510,18 +510,18 @@ error_handler:
         ' each pass tests the byte read on the previous pass and then steps back. The copy below
         ' therefore starts three bytes after the line feed, at p + 3.
         File_Read_Pos = Read_Pos_Start
-        Inpt_String = FileData(File_Read_Pos)
+        DataVal = FileData(File_Read_Pos)
         Ix = 0
         'search backwards in File to find version info
-        Do While Inpt_String <> 10 And Ix < 100
-            Inpt_String = FileData(File_Read_Pos)
+        Do While DataVal <> 10 And Ix < 100
+            DataVal = FileData(File_Read_Pos)
             Ix = Ix + 1
             Read_Pos_Start = Read_Pos_Start - 1
             File_Read_Pos = Read_Pos_Start
         Loop
         VersionString = ""
-        ' This runs up to Filesize inclusive. The callers size the buffer with ReDim (DevNum),
-        ' which gives DevNum + 1 elements, so index Filesize is still inside the array.
+        ' This runs up to Filesize inclusive. The callers size the buffer with ReDim (FileSize),
+        ' which gives FileSize + 1 elements, so index Filesize is still inside the array.
         For Ix = File_Read_Pos + 4 To Filesize
             VersionString = VersionString & Chr(FileData(Ix))
         Next Ix
