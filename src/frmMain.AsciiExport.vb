@@ -29,17 +29,17 @@ Partial Friend Class frmMain
             Correct_String = Converted_Val
         ElseIf Units = 1 Then ' international foot
             'Convert from mm to m, convert from m to feet
-            Converted_Val = (Input_Val / 1000) * 3.2808399
+            Converted_Val = (Input_Val / 1000) * METER_TO_INT_FEET
             Converted_Val = System.Math.Round(Converted_Val, 3)
             Correct_String = Converted_Val
         ElseIf Units = 2 Then ' US-foot 
             'Convert from mm to m, convert from m to feet
-            Converted_Val = (Input_Val / 1000) * 3.2808333333333333
+            Converted_Val = (Input_Val / 1000) * METER_TO_US_FEET
             Converted_Val = System.Math.Round(Converted_Val, 3)
             Correct_String = Converted_Val
         ElseIf Units = 3 Then ' US-foot in 1/16 inches
             'Convert from mm to m, convert from m to feet
-            Converted_Val = (Input_Val / 1000) * 3.2808333333333333
+            Converted_Val = (Input_Val / 1000) * METER_TO_US_FEET
             ' Feet are truncated toward zero. Inches and sixteenths come from the absolute
             ' remainder, so the sign lives only in the feet, written -0 for a negative value under
             ' one foot. Example: 1000 mm is 3.28083 ft, giving 3 ft, 3.37 in, and 0.37 * 16 = 5.92
