@@ -401,7 +401,7 @@ Module ModGeneral
 Err_Handler:
         ' Closes the handle before reporting so the file is not left open after a failed write.
         FileClose(INI_FileHandle)
-        Trap_err_Handler(CStr(INI_FileName))
+        Trap_err_Handler(INI_FileName)
     End Sub
     Public Function GetVersion_Instr(ByRef FileData() As Byte, ByRef Filesize As Integer, ByRef Descr_Array() As String) As Short
 

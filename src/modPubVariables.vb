@@ -105,7 +105,7 @@ Module modPubVariables
         ' Zeroing the handle after closing makes the next call open the file again.
         FileClose(FileIniHandle)
         'file closed, handle deleted
-        FileIniHandle = CShort(0)
+        FileIniHandle = 0
 
         Exit Sub
 Trap_err:
@@ -179,9 +179,9 @@ Trap_err:
 
         Dim dummy As Short
 
-        dummy = CShort(0)
+        dummy = 0
         'bacause of the open source version only setting accuracy is used as variable, the rest are dummies
-        For i = CShort(0) To Array_Nr - 1
+        For i = 0 To Array_Nr - 1
 
             ' Array_Nr zero Shorts of 2 positions each fill 391 to 410 when Array_Nr is 10.
             FilePut(Filehandle, dummy, NumBytes)
