@@ -5,14 +5,7 @@ Imports VB = Microsoft.VisualBasic
 #End Region
 
 Partial Friend Class frmMain
-#Region "Variables"
     Inherits System.Windows.Forms.Form
-
-#End Region
-
-#Region "Controls"
-
-#End Region
 
     Private Function UnitConversion(ByRef Input_Val As Double, ByRef Units As Integer) As String
         Dim Converted_Val As Double
