@@ -68,9 +68,6 @@ Partial Friend Class frmMain
         ' resolve to the application folder.
         ChDir((My.Application.Info.DirectoryPath))
         ChDrive((My.Application.Info.DirectoryPath))
-
-        ChDir((My.Application.Info.DirectoryPath))
-        ChDrive((My.Application.Info.DirectoryPath))
         Fileversion = 1.0! 'set file version
 
         backupstrFWversion = ""
