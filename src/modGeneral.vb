@@ -409,7 +409,7 @@ Err_Handler:
         Dim I As Integer
         Dim DataVal As Byte
         Dim intPtr As Integer
-        Dim Seq, Offset As Integer
+        Dim Seq As Integer
         Dim LinFeedPtr As Integer
         Dim strTempVal As String
         'Initialize variables to be used 
@@ -434,14 +434,12 @@ Err_Handler:
         End While
 
         strTempVal = ""
-        Offset = 1
         ' Continuing the example, the text starts at 499 + 4 = 503, three bytes past the line
         ' feed, and runs through index Filesize inclusive. FileData must therefore have an upper
         ' bound of at least Filesize. With no line feed in 100 steps, the text starts at Filesize
         ' - 100.
         For I = LinFeedPtr + 4 To Filesize
             strTempVal = strTempVal & Chr(FileData(I))
-            Offset = Offset + 1
         Next I
         'Define start positions and length of the sub structures
 
